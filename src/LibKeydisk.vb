@@ -124,9 +124,10 @@ onEnd:
         WriteKey = False
         If CheckKeyDisk(sErr) = False Then Exit Function
         h = KeyDiskHandler()
-        ' Encoded with the system ANSI code page. The buffer length equals the encoded byte count,
-        ' not 1024.
+        ' Encoded with the system ANSI code page, then padded with zeros to the 1024 bytes that
+        ' KEYDISK_Write takes.
         mBytes = System.Text.Encoding.Default.GetBytes(sKey)
+        ReDim Preserve mBytes(1023)
         bRtn = KEYDISK_Write(h, mBytes)
         If bRtn = False Then
             sErr = "密码设置失败 ！ "
