@@ -9,8 +9,7 @@ Module Program
             Show("CheckKeyDisk", writer.CheckKeyDisk(sErr), sErr)
             Show("GetManualDisk", writer.GetManualDisk(sErr), sErr)
             Show("WriteKey", writer.WriteKey(args(0), sErr), sErr)
-            ' The key comes back with the key area's zero padding, left out here.
-            Show("ReadKey", Replace(writer.ReadKey(sErr), Chr(0), ""), sErr)
+            Show("ReadKey", writer.ReadKey(sErr), sErr)
             Show("SetProtect", writer.SetProtect(CInt(args(1)), sErr), sErr)
         Catch ex As Exception
             Console.WriteLine(ex.Message)

@@ -106,8 +106,9 @@ ON_END:
         If bRtn = False Then
             sErr = "获取密码错误,请重新插拔U盘试试 ！ "
         Else
-            ' The whole buffer is decoded as ASCII, so bytes above 127 become "?".
-            ReadKey = System.Text.Encoding.ASCII.GetString(iRead, 0, iRead.Length).Trim
+            ' Decoded with the ANSI code page that WriteKey encodes with, and the zero padding
+            ' after the key is trimmed.
+            ReadKey = System.Text.Encoding.Default.GetString(iRead, 0, iRead.Length).TrimEnd(Chr(0)).Trim
         End If
         GoTo onEnd
 err_:

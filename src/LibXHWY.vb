@@ -94,9 +94,10 @@ l_end:
         ' Reads one decrypted sector at buffer offset 0 into the 512-byte buffer.
         bRtn = xhwy_ReadPrivateUserSectorDecrypt(mHwd, 0, mBuffer, 1)
         If bRtn = True Then
-            ' All 512 bytes are decoded, padding included. On a failed read the result is "" and
-            ' sErr is left unchanged.
-            Return System.Text.Encoding.Default.GetString(mBuffer)
+            ' The sector's zero padding after the key is trimmed.
+            ReadKey = System.Text.Encoding.Default.GetString(mBuffer).TrimEnd(Chr(0))
+        Else
+            sErr = "获取密码错误,请重新插拔U盘试试 ！ "
         End If
         GoTo l_end
 err_:     '产生错误时显示
@@ -115,6 +116,7 @@ l_end:
         ReDim mBuffer(511)
         Array.Copy(System.Text.Encoding.Default.GetBytes(sKey), mBuffer, System.Text.Encoding.Default.GetByteCount(sKey))
         WriteKey = xhwy_WritePrivateUserSectorEncrypt(mHwd, 0, mBuffer, 1)
+        If WriteKey = False Then sErr = "密码设置失败 ！ "
         GoTo l_end
 err_:     '产生错误时显示
         sErr = Err.Description

@@ -47,6 +47,7 @@ Public Class WriterMgr
 
             i = i + 1
         Loop
+        If mWriter Is Nothing Then l_msg = l_sErr
         Return l_msg
     End Function
     Public Shared Function ExistsWriter() As Boolean

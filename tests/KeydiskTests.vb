@@ -13,9 +13,9 @@ Public Class KeydiskTests
     <Fact>
     Public Sub ReadsBackTheWrittenKey()
         Dim writer As IWriter = FoundWriter()
-        Assert.True(writer.WriteKey("secret", sErr))
-        ' ReadKey's 1025-byte buffer keeps the key area's zero padding.
-        Assert.Equal("secret" & New String(Chr(0), 1019), writer.ReadKey(sErr))
+        ' WriteKey pads the key with zeros to the whole key area, which ReadKey trims.
+        Assert.True(writer.WriteKey("secret密钥", sErr))
+        Assert.Equal("secret密钥", writer.ReadKey(sErr))
     End Sub
 
     <Fact>

@@ -19,8 +19,15 @@ Public Class XhwyTests
     Public Sub ReadsBackTheWrittenKey()
         Dim writer As IWriter = FoundWriter()
         Assert.True(writer.WriteKey("secret", sErr))
-        ' ReadKey gives the whole 512-byte sector, padding included.
-        Assert.Equal("secret" & New String(Chr(0), 506), writer.ReadKey(sErr))
+        Assert.Equal("secret", writer.ReadKey(sErr))
+    End Sub
+
+    <Fact>
+    Public Sub ReportsAFailedSectorRead()
+        ' A folder in place of the private area's file makes the stand-in's read fail.
+        IO.Directory.CreateDirectory(IO.Path.Combine(mDrive, "private"))
+        Assert.Equal("", FoundWriter().ReadKey(sErr))
+        Assert.Equal("获取密码错误,请重新插拔U盘试试 ！ ", sErr)
     End Sub
 
     <Fact>
