@@ -22,14 +22,12 @@ Friend Class LibXHWY
     ''' Throws instead of returning zero, so callers never receive an empty handle.
     ''' </summary>
     Private Function GetHandler() As IntPtr
-        Dim iHandle As IntPtr = IntPtr.Zero
         Dim h As IntPtr
         Dim tk(3) As Byte
         tk(0) = 1 : tk(1) = 1 : tk(2) = 1 : tk(3) = 1
         h = xhwy_OpenUDisk(tk) '密钥可取任意值，也可以任意修改tk的组合
         If h = IntPtr.Zero Then Throw New Exception("请插入指定的U盘 ！")
-        iHandle = h
-        Return iHandle
+        Return h
     End Function
     ''' <summary>
     ''' Returns the first of LUNs 0 to 3 that is write protected. Returns 0 when none is or when a
@@ -73,7 +71,7 @@ l_end:
         ' with no colon, unlike LibKeydisk, and stays "" if all four LUNs are protected.
         For mIdx As Byte = 0 To 3
             If xhwy_IsWriteProtect(mHwd, mIdx) = False Then
-                GetManualDisk = CStr(Chr(xhwy_GetLunLabel(mHwd, mIdx)))
+                GetManualDisk = Chr(xhwy_GetLunLabel(mHwd, mIdx))
                 Exit For
             End If
         Next
@@ -90,7 +88,6 @@ l_end:
         Dim mBuffer(511) As Byte
         Dim mHwd As IntPtr = GetHandler()
         ReadKey = ""
-        ReDim mBuffer(511)
         ' Reads one decrypted sector at buffer offset 0 into the 512-byte buffer.
         bRtn = xhwy_ReadPrivateUserSectorDecrypt(mHwd, 0, mBuffer, 1)
         If bRtn = True Then
@@ -108,12 +105,11 @@ l_end:
     End Function
     Public Function WriteKey(ByVal sKey As String, ByRef sErr As String) As Boolean Implements IWriter.WriteKey
         On Error GoTo err_
-        Dim mBuffer(15) As Byte
+        ' One zero-filled 512-byte sector, which the key is copied into. A key longer than 512
+        ' encoded bytes makes Array.Copy throw, and the error is reported through sErr.
+        Dim mBuffer(511) As Byte
         Dim mHwd As IntPtr = GetHandler()
         WriteKey = False
-        ' Resized to one zero-filled 512-byte sector before the key is copied in. A key longer
-        ' than 512 encoded bytes makes Array.Copy throw, and the error is reported through sErr.
-        ReDim mBuffer(511)
         Array.Copy(System.Text.Encoding.Default.GetBytes(sKey), mBuffer, System.Text.Encoding.Default.GetByteCount(sKey))
         WriteKey = xhwy_WritePrivateUserSectorEncrypt(mHwd, 0, mBuffer, 1)
         If WriteKey = False Then sErr = "密码设置失败 ！ "
@@ -128,7 +124,7 @@ l_end:
         On Error GoTo err_
         Dim mHwd As IntPtr = GetHandler()
         ' iProtect 0 passes bWrite True and any other value passes False. bRead is always True.
-        SetProtect = xhwy_SetDiskProtect(mHwd, GetProtectLun(mHwd), True, IIf(iProtect = 0, 1, 0))
+        SetProtect = xhwy_SetDiskProtect(mHwd, GetProtectLun(mHwd), True, iProtect = 0)
         GoTo l_end
 err_:     '产生错误时显示
         sErr = Err.Description
