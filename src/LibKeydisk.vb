@@ -75,7 +75,6 @@ ON_END:
         Dim mYear, mMonth, mDay, mHour, mMinute, mSecond As Integer
         Dim iTimeMinute As Integer
         Dim iTimeHour As Integer
-        Dim iKeycode As Integer
 
         mNow = Now
         mYear = mNow.Year
@@ -90,8 +89,7 @@ ON_END:
         iTimeMinute = mSecond * 1000000 + mMinute * 10000 + mYear
         iTimeHour = mHour * 10000 + mMonth * 100 + mDay
 
-        iKeycode = (iKey) Xor ((iTimeMinute) Xor (iTimeHour))
-        Return iKeycode
+        Return iKey Xor (iTimeMinute Xor iTimeHour)
     End Function
     Public Function ReadKey(ByRef sErr As String) As String Implements IWriter.ReadKey
         ' A VB array bound is the upper index, so this buffer holds 1025 bytes.
@@ -168,20 +166,13 @@ ON_END:
         KEYDISK_Close(h)
     End Function
     Public Function CheckKeyDisk(ByRef sErr As String) As Boolean Implements IWriter.CheckKeyDisk
-        Dim bRtn As Boolean = False
         On Error GoTo err_
         Dim hd As IntPtr
         CheckKeyDisk = False
 
         hd = KeyDiskHandler()
-        Dim value As Integer
         ' Both zero and -1, the value Windows uses for an invalid handle, count as no drive.
         If hd = IntPtr.Zero OrElse hd = New IntPtr(-1) Then
-            value = 1
-        Else
-            value = 0
-        End If
-        If value <> 0 Then
             sErr = "请插入指定的U盘 ！"
         Else
             ' An open handle alone is not enough. The model check must also be nonzero.
